@@ -11,8 +11,7 @@ Public Class MailTests
     ' Writes the parameter file, runs the program's Main on it as the command line does and
     ' returns what it wrote back.
     Private Function Run(ParamArray Lines() As String) As String
-        Dim ParameterFile As String = Path.Combine(Folder, "params.txt")
-        File.WriteAllText(ParameterFile, String.Join(vbCrLf, Lines))
+        Dim ParameterFile As String = Write("params.txt", String.Join(vbCrLf, Lines))
         Global.jbMail.jbMail.Main(New String() {ParameterFile})
         Return File.ReadAllText(ParameterFile)
     End Function
