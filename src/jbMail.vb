@@ -46,7 +46,9 @@ quelleIO_err:
 
         i = 7
         Err.Clear()
-        If InStr(Parameters(i + 1), ":\") <> 0 Then
+        ' Line 7 is passed over only when line 8 is an attachments line, so a subject and a body
+        ' file line still follow it; otherwise line 8 is the body file.
+        If InStr(Parameters(i + 1), ":\") <> 0 And UBound(Parameters) > i + 2 Then
             If Err.Number = 0 Then
                 i += 1
             End If

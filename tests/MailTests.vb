@@ -63,6 +63,16 @@ Public Class MailTests
         Dim Message = Assert.Single(Server.ReceivedEmail)
         Assert.StartsWith("Test mail from ", Message.Subject)
         Assert.Equal(2, Message.MessageParts.Length)
+
+        ' Without attachments, a body file path holding :\ on line 8 stays the body file. A second
+        ' server takes this send, as the first send's connection is not closed within this process.
+        Dim Second As SimpleSmtpServer = SimpleSmtpServer.Start()
+        Assert.Equal("1", Run("a@example.com", "sender@example.com", "user", "secret", "127.0.0.1",
+                              Second.Configuration.Port.ToString(), "0", "Subject line", Write("C:\body.txt", "Body text")))
+        Second.Stop()
+        Dim Plain = Assert.Single(Second.ReceivedEmail)
+        Assert.Equal("Subject line", Plain.Subject)
+        Assert.Equal("Body text", Assert.Single(Plain.MessageParts).BodyData.Trim())
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
