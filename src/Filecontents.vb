@@ -9,7 +9,6 @@ Module Filecontents
         ts = New System.IO.StreamReader(Filename)
         GetFileContents = ts.ReadToEnd
         ts.Close()
-        Exit Function
 
     End Function
 

@@ -26,20 +26,12 @@ Module jbMail
         ' user, 3 password, 4 host, 5 port, 6 SSL flag.
         contents = Replace(contents, vbCrLf, vbCr)
         contents = Replace(contents, vbLf, vbCr)
-        Parameters = Nothing
         Parameters = Split(contents, vbCr)
 
         'Prüfen ob die Attachments oder Empfänger in der Datei als Text stehen.
         'Die Anlagen werden in der Mailfunktion verwendet
         'Der oder die Adressen kämen in den Parameter bzw. den Variablen RecipientsA
 
-
-        On Error GoTo 0
-        On Error GoTo quelleIO_err
-quelleIO_err:
-        On Error GoTo 0
-        On Error Resume Next
-        On Error Resume Next
 
         'Neue e-Mail erzeugen
         mailMSG = New Net.Mail.MailMessage()
