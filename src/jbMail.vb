@@ -51,13 +51,10 @@ Module jbMail
         If InStr(Parameters(i), ":\") <> 0 Then
             If Err.Number = 0 Then
                 AttachmentCVS = Split(Parameters(i), ";")
-                Dim c, end0 As Long
-                end0 = -1
-                end0 = UBound(AttachmentCVS)
-                For c = 0 To end0 Step 1
-                    If Len(AttachmentCVS(c)) = 0 Then GoTo attachtarloopend
+                Dim c As Long
+                For c = 0 To UBound(AttachmentCVS)
+                    If Len(AttachmentCVS(c)) = 0 Then Continue For
                     mailMSG.Attachments.Add(New Net.Mail.Attachment(AttachmentCVS(c)))
-attachtarloopend:
                 Next
                 i += 1
             End If
@@ -73,12 +70,10 @@ attachtarloopend:
 
         'Empfänger-Adressen Kommas durch Semikolon ersetzen
         Address = Replace(Parameters(0), ",", ";") : RecipientsA = Split(Address, ";")
-        Dim c1, end1 As Long
-        end1 = -1
-        end1 = UBound(RecipientsA)
+        Dim c1 As Long
         ' Commas and semicolons both separate recipients; entries of five characters or fewer
         ' after trimming are dropped.
-        For c1 = 0 To end1 Step 1
+        For c1 = 0 To UBound(RecipientsA)
             RecipientsA(c1) = Trim(RecipientsA(c1))
             If Len(RecipientsA(c1)) > 5 Then
                 mailMSG.To.Add(New System.Net.Mail.MailAddress(RecipientsA(c1), ""))
