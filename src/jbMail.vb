@@ -7,7 +7,7 @@ Module jbMail
         Dim Usemaildefinition As String = ""
         Dim regkey As String = ""
         Dim regresult As String = ""
-        Dim AttachmentCVS(), contents, InboundFilename As String
+        Dim AttachmentFiles(), contents, InboundFilename As String
         Dim Parameters() As String
         Dim RecipientsA(), Address As String
         Dim sSmtpHost, sUserName, sPassword As String
@@ -50,11 +50,11 @@ Module jbMail
         Err.Clear()
         If InStr(Parameters(i), ":\") <> 0 Then
             If Err.Number = 0 Then
-                AttachmentCVS = Split(Parameters(i), ";")
+                AttachmentFiles = Split(Parameters(i), ";")
                 Dim c As Long
-                For c = 0 To UBound(AttachmentCVS)
-                    If Len(AttachmentCVS(c)) = 0 Then Continue For
-                    mailMSG.Attachments.Add(New Net.Mail.Attachment(AttachmentCVS(c)))
+                For c = 0 To UBound(AttachmentFiles)
+                    If Len(AttachmentFiles(c)) = 0 Then Continue For
+                    mailMSG.Attachments.Add(New Net.Mail.Attachment(AttachmentFiles(c)))
                 Next
                 i += 1
             End If
